@@ -3,7 +3,7 @@ Imports System.IO
 Imports System.Xml
 
 Module mainModule
-    Private Const ROOT_CPATH As String = ".\CDATA"
+    Private Const ROOT_CPATH As String = "./CDATA"
     Private nsmgr As XmlNamespaceManager
     Private pack As Package
     Private pdoc As PackagePart
@@ -70,7 +70,7 @@ Module mainModule
 			ht_styles = New Hashtable
 			If Not Directory.Exists(ROOT_CPATH) Then
 				Directory.CreateDirectory(ROOT_CPATH)
-				Directory.CreateDirectory(ROOT_CPATH + "\img")
+				Directory.CreateDirectory(ROOT_CPATH + "/img")
 			End If
 			pgct = 1
 			Dim cm As conversion_map
@@ -93,14 +93,14 @@ Module mainModule
                     {.StartTag = i.start_ctag.Replace("[", "<").Replace("]", ">"), _
                      .EndTag = i.end_ctag.Replace("[", "<").Replace("]", ">")})
             Next
-            pack = Package.Open(filename)
+            pack = Package.Open(filename, FileMode.Open, FileAccess.Read)
             If (pack.PartExists(New Uri("/word/document.xml", UriKind.Relative))) Then
                 pdoc = pack.GetPart(New Uri("/word/document.xml", UriKind.Relative))
                 Dim r = From rf In pdoc.GetRelationships Where rf.RelationshipType = "http://schemas.openxmlformats.org/officeDocument/2006/relationships/image"
                 Dim part As Object, resourcename As String
                 For Each part In r
                     Dim p As PackagePart = pack.GetPart(New Uri("/word/" & part.TargetUri.OriginalString, UriKind.Relative))
-                    resourcename = part.TargetUri.OriginalString.Replace("media/", "\img\")
+                    resourcename = part.TargetUri.OriginalString.Replace("media/", "/img/")
                     Dim fs As New FileStream(ROOT_CPATH + resourcename, FileMode.Create, FileAccess.Write)
                     Dim bw As New BinaryWriter(fs)
                     bw.Write(New BinaryReader(p.GetStream()).ReadBytes(p.GetStream.Length))
@@ -443,7 +443,7 @@ Module mainModule
 	End Sub
 
     Private Sub CreateNewPage()
-        pf = New FileStream(ROOT_CPATH & "\page" & pgct & ".html", FileMode.Create, FileAccess.Write)
+        pf = New FileStream(ROOT_CPATH & "/page" & pgct & ".html", FileMode.Create, FileAccess.Write)
         psw = New StreamWriter(pf, System.Text.Encoding.UTF8)
     End Sub
     Private Sub WriteToPage(ByVal buffer As String)
