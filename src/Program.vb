@@ -143,8 +143,8 @@ Module mainModule
             ElseIf (elem.Name = "w:bookmarkStart") Then
 				' bookmark
 				Dim bookmarkName As String = elem.Attributes("w:name").Value
-				r_buffer += "<a name='" & System.Web.HttpUtility.HtmlEncode(bookmarkName) & "'>"
-                r_buffer += "</a>"
+				WriteToPage("<a name='" & System.Web.HttpUtility.HtmlEncode(bookmarkName) & "'>")
+                WriteToPage("</a>")
             Else
                 Console.WriteLine("unknown document body element: " & elem.Name)
             End If
@@ -324,9 +324,9 @@ Module mainModule
             End If
 			WriteToPage("<tr>")
 
-			vbg = String.Empty
 			Dim tcels As XmlNodeList = trow.SelectNodes(".//w:tc", nsmgr)
 			For Each tcel As XmlElement In tcels
+				vbg = String.Empty
 				nd = tcel.SelectSingleNode(".//w:tcPr/w:shd", nsmgr)
 				If (nd IsNot Nothing) Then
 					vbg = nd.Attributes("w:fill").Value

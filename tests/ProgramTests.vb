@@ -78,11 +78,11 @@ Public Class ProgramTests
 
     <Fact>
     Public Sub WritesHyperlinksAndBookmarks()
-        Dim page = Convert(
+        Dim page = Convert("<w:bookmarkStart w:id='1' w:name='part'/>" &
             P("", "<w:hyperlink r:id='rIdLink'>" & R("", "ext") & "</w:hyperlink><w:bookmarkStart w:id='2' w:name='in'/>" &
                   "<w:hyperlink w:anchor='part'>" & R("", "int") & "</w:hyperlink>"),
             Sub(pack, doc) doc.CreateRelationship(New Uri("http://example.com/x"), TargetMode.External, RelationshipType & "hyperlink", "rIdLink"))
-        Assert.Equal("<a name='in'></a><p><a href='http://example.com/x'>ext</a><a href='#part'>int</a></p>", page)
+        Assert.Equal("<a name='part'></a><a name='in'></a><p><a href='http://example.com/x'>ext</a><a href='#part'>int</a></p>", page)
     End Sub
 
     <Fact>
@@ -101,10 +101,10 @@ Public Class ProgramTests
     Public Sub WritesTablesWithStyleHeaderAndShading()
         Dim page = Convert("<w:tbl><w:tblPr><w:tblStyle w:val='TableGrid'/></w:tblPr>" &
             "<w:tr><w:trPr><w:cnfStyle w:firstRow='1'/></w:trPr><w:tc>" & P("", R("", "H")) & "</w:tc></w:tr>" &
-            "<w:tr><w:tc><w:tcPr><w:shd w:fill='FFFF00'/></w:tcPr>" & P("", R("", "A")) & "</w:tc></w:tr></w:tbl>" &
+            "<w:tr><w:tc><w:tcPr><w:shd w:fill='FFFF00'/></w:tcPr>" & P("", R("", "A")) & "</w:tc><w:tc>" & P("", R("", "B")) & "</w:tc></w:tr></w:tbl>" &
             "<w:tbl><w:tr><w:tc>" & P("", R("", "C")) & "</w:tc></w:tr></w:tbl>")
         Assert.Equal("<table class='grid'><thead><tr><th><p>H</p></th></tr></thead>" &
-                     "<tr><td style='background:#FFFF00;'><p>A</p></td></tr></table>" &
+                     "<tr><td style='background:#FFFF00;'><p>A</p></td><td><p>B</p></td></tr></table>" &
                      "<table border=1><tr><td><p>C</p></td></tr></table>", page)
     End Sub
 
