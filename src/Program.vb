@@ -68,7 +68,7 @@ Module mainModule
 			ht_Style = New Hashtable
 			ht_Mod = New Hashtable
 			ht_styles = New Hashtable
-			If Not Directory.Exists(ROOT_CPATH) Then
+			If Not Directory.Exists(ROOT_CPATH + "/img") Then
 				Directory.CreateDirectory(ROOT_CPATH)
 				Directory.CreateDirectory(ROOT_CPATH + "/img")
 			End If
@@ -101,10 +101,11 @@ Module mainModule
                 For Each part In r
                     Dim p As PackagePart = pack.GetPart(New Uri("/word/" & part.TargetUri.OriginalString, UriKind.Relative))
                     resourcename = part.TargetUri.OriginalString.Replace("media/", "/img/")
-                    Dim fs As New FileStream(ROOT_CPATH + resourcename, FileMode.Create, FileAccess.Write)
-                    Dim bw As New BinaryWriter(fs)
-                    bw.Write(New BinaryReader(p.GetStream()).ReadBytes(p.GetStream.Length))
-                    bw.Close()
+                    Using fs As New FileStream(ROOT_CPATH + resourcename, FileMode.Create, FileAccess.Write), ps As Stream = p.GetStream()
+                        Dim bw As New BinaryWriter(fs)
+                        bw.Write(New BinaryReader(ps).ReadBytes(ps.Length))
+                        bw.Close()
+                    End Using
                     rs.Add(part.Id, resourcename)
                 Next
 
@@ -161,7 +162,9 @@ Module mainModule
 		Dim pb As XmlAttribute = p.SelectSingleNode("./w:r/w:br/@w:type", nsmgr)
 		if (pb IsNot Nothing AndAlso pb.Value = "page") then
 			Console.WriteLine("Page break.")
-			Exit Sub
+			ClosePage()
+			pgct += 1
+			CreateNewPage()
 		End If
 
 		' paragraph style
@@ -268,7 +271,7 @@ Module mainModule
                     Dim linkres As String = "<img src=""." & System.Web.HttpUtility.HtmlEncode(resource) & """>"
                     r_buffer += linkres
                 End If
-			ElseIf item.Name = "w:br" Then
+			ElseIf item.Name = "w:br" AndAlso item.GetAttribute("w:type") <> "page" Then
 				r_buffer += "<br>"
 			ElseIf item.Name = "w:tab" Then
 				' 4 spazi
@@ -298,7 +301,7 @@ Module mainModule
 		Dim th As String
 
 		' table style
-		nd = tbl.SelectSingleNode(".//w:tblPr/w:tblStyle", nsmgr)
+		nd = tbl.SelectSingleNode("./w:tblPr/w:tblStyle", nsmgr)
 		If (nd IsNot Nothing) Then
 			ts = nd.Attributes("w:val").Value
 		End If
@@ -312,22 +315,23 @@ Module mainModule
 		Else
 			WriteToPage("<table border=1>")
 		End If
-		' table's rows
-		Dim trows As XmlNodeList = tbl.SelectNodes(".//w:tr", nsmgr)
+		' table's rows (rows, cells and paragraphs of this table, not of a table nested in it)
+		Dim lvl As String = "[count(ancestor::w:tbl)=" & tbl.SelectNodes("ancestor-or-self::w:tbl", nsmgr).Count & "]"
+		Dim trows As XmlNodeList = tbl.SelectNodes(".//w:tr" & lvl, nsmgr)
 		For Each trow As XmlElement In trows
 			Dim hfr As Boolean = False
 
-			attw = trow.SelectSingleNode(".//w:trPr/w:cnfStyle/@w:firstRow", nsmgr)
+			attw = trow.SelectSingleNode("./w:trPr/w:cnfStyle/@w:firstRow", nsmgr)
             If attw IsNot Nothing AndAlso attw.Value = "1" Then
                 hfr = True
                 WriteToPage("<thead>")
             End If
 			WriteToPage("<tr>")
 
-			Dim tcels As XmlNodeList = trow.SelectNodes(".//w:tc", nsmgr)
+			Dim tcels As XmlNodeList = trow.SelectNodes(".//w:tc" & lvl, nsmgr)
 			For Each tcel As XmlElement In tcels
 				vbg = String.Empty
-				nd = tcel.SelectSingleNode(".//w:tcPr/w:shd", nsmgr)
+				nd = tcel.SelectSingleNode("./w:tcPr/w:shd", nsmgr)
 				If (nd IsNot Nothing) Then
 					vbg = nd.Attributes("w:fill").Value
 				End If
@@ -344,10 +348,14 @@ Module mainModule
 					WriteToPage("<" + th + ">")
 				End If
 
-				' table cell's content (paraghaph)
-				Dim nels As XmlNodeList = tcel.SelectNodes(".//w:p", nsmgr)
+				' table cell's content (paraghaph or nested table)
+				Dim nels As XmlNodeList = tcel.SelectNodes(".//w:p" & lvl & "|.//w:tbl" & lvl, nsmgr)
 				For Each el As XmlElement In nels
-					ManageParapraph(el)
+					If (el.Name = "w:tbl") Then
+						ManageTable(el)
+					Else
+						ManageParapraph(el)
+					End If
 				Next
 
 				WriteToPage("</" + th + ">")
@@ -360,7 +368,7 @@ Module mainModule
 		Next
 
 		' table end
-		WriteToPage("</table>")
+		WriteToPage(If(thm IsNot Nothing, thm.EndTag, "</table>"))
 	End Sub
 
 	Private Function WriteRunWithStyle(ByVal buffer As String, ByVal style As StyleClass) As String

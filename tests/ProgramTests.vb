@@ -113,8 +113,9 @@ Public Class ProgramTests
         Dim page = Convert("<w:sdt><w:sdtPr><w:docPartObj><w:docPartGallery w:val='Table of Contents'/></w:docPartObj></w:sdtPr>" &
             "<w:sdtContent>" & P("", R("", "Contents")) & "</w:sdtContent></w:sdt>" &
             "<w:sdt><w:sdtContent>" & P("", R("", "Hidden")) & "</w:sdtContent></w:sdt>" &
-            P("", "<w:r><w:br w:type='page'/></w:r>" & R("", "Lost")) & "<w:sectPr/>")
+            P("", "<w:r><w:br w:type='page'/></w:r>" & R("", "Next")) & "<w:sectPr/>")
         Assert.Equal("<p>Contents</p>", page)
+        Assert.Equal("<p>Next</p>", File.ReadAllText(Path.Combine(dir, "CDATA", "page2.html")))
         Assert.Contains("Page break.", output)
         Assert.Contains("unknown document body element: w:sectPr", output)
     End Sub
