@@ -135,7 +135,7 @@ Module mainModule
         For Each elem As XmlElement In body.ChildNodes
             If (elem.Name = "w:p") Then
                 ' paraghaph
-                ManageParapraph(elem)
+                ManageParagraph(elem)
             ElseIf (elem.Name = "w:sdt") Then
                 ' table of contents (sdt - Structured document tag)
                 ManageSdt(elem)
@@ -153,7 +153,7 @@ Module mainModule
         ClosePage()
     End Sub
 
-    Private Sub ManageParapraph(ByVal p As XmlElement)
+    Private Sub ManageParagraph(ByVal p As XmlElement)
         Dim curStyle As New StyleClass
         p_buffer = ""
         r_buffer = ""
@@ -287,7 +287,7 @@ Module mainModule
 		If (attw IsNot Nothing AndAlso attw.Value = "Table of Contents") Then
 			Dim l As XmlNodeList = sdt.SelectNodes(".//w:sdtContent/*", nsmgr)
 			For Each n As XmlNode In l
-				ManageParapraph(n)
+				ManageParagraph(n)
 			Next
 		End If
 	End Sub
@@ -354,7 +354,7 @@ Module mainModule
 					If (el.Name = "w:tbl") Then
 						ManageTable(el)
 					Else
-						ManageParapraph(el)
+						ManageParagraph(el)
 					End If
 				Next
 
