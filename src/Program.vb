@@ -390,16 +390,16 @@ Module mainModule
 		Dim ct_stack As New Stack()
 		Dim str As String = cv.StartTag
 		For Each m In style.Modifiers
-			Dim srfv As String = String.Empty
+			Dim modifierValue As String = String.Empty
 			Dim res = m.split(":")
 			m = res(0)
 			If (res.Length > 1) Then
-				srfv = System.Web.HttpUtility.HtmlEncode(res(1))
+				modifierValue = System.Web.HttpUtility.HtmlEncode(res(1))
 			End If
 			cv_m = ht_Mod.Item(m)
 			If (cv_m IsNot Nothing) Then
 				ct_stack.Push(cv_m)
-				str += String.Format(cv_m.StartTag, srfv)
+				str += String.Format(cv_m.StartTag, modifierValue)
 			End If
 		Next
 		str += buffer
@@ -429,16 +429,16 @@ Module mainModule
 		Dim ct_stack As New Stack()
 		Dim str As String = cv.StartTag
 		For Each m In style.Modifiers
-			Dim srfv As String = String.Empty
+			Dim modifierValue As String = String.Empty
 			Dim res = m.split(":")
 			m = res(0)
 			If (res.Length > 1) Then
-				srfv = System.Web.HttpUtility.HtmlEncode(res(1))
+				modifierValue = System.Web.HttpUtility.HtmlEncode(res(1))
 			End If
 			cv_m = ht_Mod.Item(m)
 			If (cv_m IsNot Nothing) Then
 				ct_stack.Push(cv_m)
-				str += String.Format(cv_m.StartTag, srfv)
+				str += String.Format(cv_m.StartTag, modifierValue)
 			End If
 		Next
 		str += buffer
