@@ -21,7 +21,7 @@ Module mainModule
 
     Private ht_Style As Hashtable
     Private ht_Mod As Hashtable
-    Private ht_styles As Hashtable
+    Private ht_missingStyles As Hashtable
     Private Class StyleClass
         Public StyleName As String
         Private p_modifiers As Hashtable
@@ -67,7 +67,7 @@ Module mainModule
 			rs_hyp = New Hashtable
 			ht_Style = New Hashtable
 			ht_Mod = New Hashtable
-			ht_styles = New Hashtable
+			ht_missingStyles = New Hashtable
 			If Not Directory.Exists(ROOT_CPATH + "/img") Then
 				Directory.CreateDirectory(ROOT_CPATH)
 				Directory.CreateDirectory(ROOT_CPATH + "/img")
@@ -380,9 +380,9 @@ Module mainModule
 		cv = ht_Style.Item(style.StyleName)
 		If (cv Is Nothing) Then
 			If (style.StyleName <> String.Empty AndAlso _
-			  ht_styles.Item(style.StyleName) Is Nothing) Then
+			  ht_missingStyles.Item(style.StyleName) Is Nothing) Then
 				Console.WriteLine("Style not found: " + style.StyleName)
-				ht_styles.Add(style.StyleName, style)
+				ht_missingStyles.Add(style.StyleName, style)
 			End If
 			cv = New ConvertionClass With {.StartTag = "", .EndTag = ""}
 		End If
@@ -419,9 +419,9 @@ Module mainModule
 		cv = ht_Style.Item(style.StyleName)
 		If (cv Is Nothing) Then
 			If (style.StyleName <> String.Empty AndAlso _
-			  ht_styles.Item(style.StyleName) Is Nothing) Then
+			  ht_missingStyles.Item(style.StyleName) Is Nothing) Then
 				Console.WriteLine("Style not found: " + style.StyleName)
-				ht_styles.Add(style.StyleName, style)
+				ht_missingStyles.Add(style.StyleName, style)
 			End If
             cv = New ConvertionClass With {.StartTag = "<p>", .EndTag = "</p>"}
         End If
