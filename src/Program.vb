@@ -185,7 +185,6 @@ Module mainModule
 				ManageRun(elem)
 			ElseIf (elem.Name = "w:hyperlink") Then
 
-				Dim dummy As String = String.Empty
 				Dim href As String = String.Empty
 				Dim attw_hpl As XmlAttribute = elem.Attributes("r:id")
 				If (attw_hpl IsNot Nothing) Then
